@@ -36,17 +36,18 @@ Public Class UpdaterTests
 
     ' A new folder holding the given files, as pairs of name and text; a program folder also holds updater.exe and the program's stand-in.
     Private Shared Function Folder(program As Boolean, ParamArray namesAndTexts As String()) As String
-        Dim path = Directory.CreateTempSubdirectory("updater").FullName
+        Dim made = Directory.CreateTempSubdirectory("updater").FullName
         For i = 0 To namesAndTexts.Length - 1 Step 2
-            Dim file = IO.Path.Combine(path, namesAndTexts(i))
-            Directory.CreateDirectory(IO.Path.GetDirectoryName(file))
+            Dim file = Path.Combine(made, namesAndTexts(i))
+            Directory.CreateDirectory(Path.GetDirectoryName(file))
             IO.File.WriteAllText(file, namesAndTexts(i + 1))
         Next
         If program Then
-            IO.File.Copy(IO.Path.Combine(AppContext.BaseDirectory, "updater.exe"), IO.Path.Combine(path, "updater.exe"))
-            IO.File.Copy(IO.Path.Combine(AppContext.BaseDirectory, "MinoMex.exe"), IO.Path.Combine(path, "MinoMex.exe"))
+            For Each name In {"updater.exe", "MinoMex.exe"}
+                IO.File.Copy(Path.Combine(AppContext.BaseDirectory, name), Path.Combine(made, name))
+            Next
         End If
-        Return path
+        Return made
     End Function
 
     <Fact>
