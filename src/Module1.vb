@@ -42,7 +42,11 @@ Module Module1
             If IO.Path.GetFileName(file) = "update.xml" Or IO.Path.GetFileName(file) = "updater.exe" Then Continue For
             tempfile = CreateMD5StringFromFile(file)
             Dim u As String
-            u = wc7.DownloadString(md5hashapi + IO.Path.GetFileName(file))
+            Try
+                u = wc7.DownloadString(md5hashapi + IO.Path.GetFileName(file))
+            Catch ex As Exception
+                Continue For
+            End Try
             If tempfile = u Or u = "not file" Then
                 WriteLine("ok")
                 Continue For
@@ -50,9 +54,10 @@ Module Module1
                 Try
                     If Not IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\") Then IO.Directory.CreateDirectory(IO.Directory.GetCurrentDirectory + "\tmp")
                     WriteLine(IO.Path.GetFileName(file) + " " + u + " download....")
-                    Dim ulc As New WebClient()
-                    ulc.DownloadFile("http://" + Command() + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
-                    ulc.Dispose()
+                    Using ulc As New WebClient()
+                        ulc.DownloadFile("http://" + Command() + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
+                    End Using
+                    If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file)) <> u Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
 
                 Catch ex As Exception
                 End Try
@@ -65,7 +70,11 @@ Module Module1
                 If IO.Path.GetFileName(file) = "update.xml" Or IO.Path.GetFileName(file) = "updater.exe" Then Continue For
                 tempfile = CreateMD5StringFromFile(file)
                 Dim u As String
-                u = wc7.DownloadString(md5hashapi + "bin/" + IO.Path.GetFileName(file))
+                Try
+                    u = wc7.DownloadString(md5hashapi + "bin/" + IO.Path.GetFileName(file))
+                Catch ex As Exception
+                    Continue For
+                End Try
                 If tempfile = u Or u = "not file" Then
                     WriteLine("ok")
                     Continue For
@@ -73,9 +82,10 @@ Module Module1
                     Try
                         If Not IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\bin\") Then IO.Directory.CreateDirectory(IO.Directory.GetCurrentDirectory + "\tmp\bin")
                         WriteLine(IO.Path.GetFileName(file) + " " + u + " download....")
-                        Dim ulc As New WebClient()
-                        ulc.DownloadFile("http://" + Command() + "bin/" + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
-                        ulc.Dispose()
+                        Using ulc As New WebClient()
+                            ulc.DownloadFile("http://" + Command() + "bin/" + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
+                        End Using
+                        If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file)) <> u Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
 
                     Catch ex As Exception
                     End Try

@@ -1,10 +1,11 @@
 Public Class UpdaterTests
-    ' Runs the built updater.exe with mono in a new program folder, the stand-ins for cmd and the update server on PATH and http_proxy.
-    Private Shared Function Run(folder As String, argument As String, Optional release As String = Nothing) As String
+    ' Runs the built updater.exe with mono in a new program folder, the stand-ins for cmd and the update server (or the given proxy) on PATH and http_proxy.
+    Private Shared Function Run(folder As String, argument As String, Optional release As String = Nothing, Optional proxy As String = Nothing) As String
         Dim start As New ProcessStartInfo("mono") With {.WorkingDirectory = folder, .RedirectStandardOutput = True, .RedirectStandardError = True}
         start.Environment("MONO_IOMAP") = "all"
         start.Environment("PATH") = AppContext.BaseDirectory & ":" & Environment.GetEnvironmentVariable("PATH")
-        If release IsNot Nothing Then start.Environment("http_proxy") = "http://127.0.0.1:" & StartServer(release)
+        If release IsNot Nothing Then proxy = "http://127.0.0.1:" & StartServer(release)
+        If proxy IsNot Nothing Then start.Environment("http_proxy") = proxy
         start.ArgumentList.Add("updater.exe")
         If argument <> "" Then start.ArgumentList.Add(argument)
         Using updater = Process.Start(start)
@@ -60,7 +61,7 @@ Public Class UpdaterTests
 
     <Fact>
     Public Sub UpdatesTheProgramFolder()
-        Dim release = Folder(False, "a.txt", "new", "b.txt", "same", "update.xml", "server's", "updater.exe", "server's")
+        Dim release = Folder(False, "a.txt", "new", "b.txt", "same", "update.xml", "server's", "updater.exe", "server's", "old/a.txt", "stale")
         Dim program = Folder(True, "a.txt", "old", "b.txt", "same", "c.txt", "not on the server", "update.xml", "mine", "tmp/a.txt", "left from an earlier run")
         Dim lines = Run(program, "updates.example/", release).Split(Chr(10))
         Assert.Contains("a.txt " & Convert.ToHexString(MD5.HashData(Encoding.UTF8.GetBytes("new"))) & " download....", lines)
@@ -72,17 +73,24 @@ Public Class UpdaterTests
         Assert.Equal("mine", File.ReadAllText(Path.Combine(program, "update.xml")))
         Assert.Equal(File.ReadAllBytes(Path.Combine(AppContext.BaseDirectory, "updater.exe")), File.ReadAllBytes(Path.Combine(program, "updater.exe")))
         Assert.False(Directory.Exists(Path.Combine(program, "tmp")))
+        ' A download that does not have the MD5 the server gave is not installed.
+        program = Folder(True, "a.txt", "old")
+        Run(program, "updates.example/old/", release)
+        Assert.Equal("old", File.ReadAllText(Path.Combine(program, "a.txt")))
     End Sub
 
     <Fact>
     Public Sub UpdatesBin()
-        Dim release = Folder(False, "bin/lib.dll", "new", "bin/same.dll", "same")
+        Dim release = Folder(False, "bin/lib.dll", "new", "bin/same.dll", "same", "old/bin/lib.dll", "stale")
         Dim program = Folder(True, "bin/lib.dll", "old", "bin/same.dll", "same")
         Dim lines = Run(program, "updates.example/", release).Split(Chr(10))
         Assert.Equal({"Update lib.dll"}, lines.Where(Function(line) line.StartsWith("Update ")))
         Assert.Equal("new", File.ReadAllText(Path.Combine(program, "bin", "lib.dll")))
         Assert.Equal("same", File.ReadAllText(Path.Combine(program, "bin", "same.dll")))
         Assert.False(Directory.Exists(Path.Combine(program, "tmp")))
+        program = Folder(True, "bin/lib.dll", "old")
+        Run(program, "updates.example/old/", release)
+        Assert.Equal("old", File.ReadAllText(Path.Combine(program, "bin", "lib.dll")))
     End Sub
 
     <Fact>
@@ -90,5 +98,9 @@ Public Class UpdaterTests
         Dim output = Run(Folder(True, "a.txt", "old"), "updates.example/", Folder(False, "a.txt", "new"))
         Assert.Contains("cmd /ctaskkill /f /im MinoMex.exe" & Chr(10), output)
         Assert.InRange(output.IndexOf("Update a.txt"), 0, output.IndexOf("MinoMex.exe started") - 1)
+        ' With the update server out of reach, nothing changes and the program is started again.
+        Dim program = Folder(True, "a.txt", "old", "bin/lib.dll", "old")
+        Assert.Contains("MinoMex.exe started", Run(program, "updates.example/", proxy:="http://127.0.0.1:9"))
+        Assert.Equal("old", File.ReadAllText(Path.Combine(program, "a.txt")))
     End Sub
 End Class
