@@ -34,7 +34,7 @@ Module Module1
         Dim cmd = "taskkill /f /im " & kill
         Shell("cmd /c" & cmd, AppWinStyle.Hide)
         If IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\") Then IO.Directory.Delete(IO.Directory.GetCurrentDirectory + "\tmp\", True)
-        Dim wc7 As New WebClient()
+        Dim hashClient As New WebClient()
         Dim tempfile As String
         Dim files As String() =
               IO.Directory.GetFiles(IO.Directory.GetCurrentDirectory)
@@ -43,7 +43,7 @@ Module Module1
             tempfile = CreateMD5StringFromFile(file)
             Dim u As String
             Try
-                u = wc7.DownloadString(md5hashapi + IO.Path.GetFileName(file))
+                u = hashClient.DownloadString(md5hashapi + IO.Path.GetFileName(file))
             Catch ex As Exception
                 Continue For
             End Try
@@ -54,8 +54,8 @@ Module Module1
                 Try
                     If Not IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\") Then IO.Directory.CreateDirectory(IO.Directory.GetCurrentDirectory + "\tmp")
                     WriteLine(IO.Path.GetFileName(file) + " " + u + " download....")
-                    Using ulc As New WebClient()
-                        ulc.DownloadFile("http://" + Command() + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
+                    Using downloadClient As New WebClient()
+                        downloadClient.DownloadFile("http://" + Command() + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
                     End Using
                     If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file)) <> u Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
 
@@ -71,7 +71,7 @@ Module Module1
                 tempfile = CreateMD5StringFromFile(file)
                 Dim u As String
                 Try
-                    u = wc7.DownloadString(md5hashapi + "bin/" + IO.Path.GetFileName(file))
+                    u = hashClient.DownloadString(md5hashapi + "bin/" + IO.Path.GetFileName(file))
                 Catch ex As Exception
                     Continue For
                 End Try
@@ -82,8 +82,8 @@ Module Module1
                     Try
                         If Not IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\bin\") Then IO.Directory.CreateDirectory(IO.Directory.GetCurrentDirectory + "\tmp\bin")
                         WriteLine(IO.Path.GetFileName(file) + " " + u + " download....")
-                        Using ulc As New WebClient()
-                            ulc.DownloadFile("http://" + Command() + "bin/" + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
+                        Using downloadClient As New WebClient()
+                            downloadClient.DownloadFile("http://" + Command() + "bin/" + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
                         End Using
                         If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file)) <> u Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
 
@@ -94,7 +94,7 @@ Module Module1
             Next
         End If
 
-        wc7.Dispose()
+        hashClient.Dispose()
         If IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp") Then
             Dim updatefiles As String() =
                   IO.Directory.GetFiles(IO.Directory.GetCurrentDirectory + "\tmp")
