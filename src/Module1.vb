@@ -35,29 +35,29 @@ Module Module1
         Shell("cmd /c" & cmd, AppWinStyle.Hide)
         If IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\") Then IO.Directory.Delete(IO.Directory.GetCurrentDirectory + "\tmp\", True)
         Dim hashClient As New WebClient()
-        Dim tempfile As String
+        Dim fileMD5 As String
         Dim files As String() =
               IO.Directory.GetFiles(IO.Directory.GetCurrentDirectory)
         For Each file As String In files
             If IO.Path.GetFileName(file) = "update.xml" Or IO.Path.GetFileName(file) = "updater.exe" Then Continue For
-            tempfile = CreateMD5StringFromFile(file)
-            Dim u As String
+            fileMD5 = CreateMD5StringFromFile(file)
+            Dim serverMD5 As String
             Try
-                u = hashClient.DownloadString(md5hashapi + IO.Path.GetFileName(file))
+                serverMD5 = hashClient.DownloadString(md5hashapi + IO.Path.GetFileName(file))
             Catch ex As Exception
                 Continue For
             End Try
-            If tempfile = u Or u = "not file" Then
+            If fileMD5 = serverMD5 Or serverMD5 = "not file" Then
                 WriteLine("ok")
                 Continue For
             Else
                 Try
                     If Not IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\") Then IO.Directory.CreateDirectory(IO.Directory.GetCurrentDirectory + "\tmp")
-                    WriteLine(IO.Path.GetFileName(file) + " " + u + " download....")
+                    WriteLine(IO.Path.GetFileName(file) + " " + serverMD5 + " download....")
                     Using downloadClient As New WebClient()
                         downloadClient.DownloadFile("http://" + Command() + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
                     End Using
-                    If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file)) <> u Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
+                    If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file)) <> serverMD5 Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\" + IO.Path.GetFileName(file))
 
                 Catch ex As Exception
                 End Try
@@ -68,24 +68,24 @@ Module Module1
             Dim bin = IO.Directory.GetFiles(IO.Directory.GetCurrentDirectory + "\bin")
             For Each file As String In bin
                 If IO.Path.GetFileName(file) = "update.xml" Or IO.Path.GetFileName(file) = "updater.exe" Then Continue For
-                tempfile = CreateMD5StringFromFile(file)
-                Dim u As String
+                fileMD5 = CreateMD5StringFromFile(file)
+                Dim serverMD5 As String
                 Try
-                    u = hashClient.DownloadString(md5hashapi + "bin/" + IO.Path.GetFileName(file))
+                    serverMD5 = hashClient.DownloadString(md5hashapi + "bin/" + IO.Path.GetFileName(file))
                 Catch ex As Exception
                     Continue For
                 End Try
-                If tempfile = u Or u = "not file" Then
+                If fileMD5 = serverMD5 Or serverMD5 = "not file" Then
                     WriteLine("ok")
                     Continue For
                 Else
                     Try
                         If Not IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\bin\") Then IO.Directory.CreateDirectory(IO.Directory.GetCurrentDirectory + "\tmp\bin")
-                        WriteLine(IO.Path.GetFileName(file) + " " + u + " download....")
+                        WriteLine(IO.Path.GetFileName(file) + " " + serverMD5 + " download....")
                         Using downloadClient As New WebClient()
                             downloadClient.DownloadFile("http://" + Command() + "bin/" + IO.Path.GetFileName(file), IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
                         End Using
-                        If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file)) <> u Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
+                        If CreateMD5StringFromFile(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file)) <> serverMD5 Then IO.File.Delete(IO.Directory.GetCurrentDirectory + "\tmp\bin\" + IO.Path.GetFileName(file))
 
                     Catch ex As Exception
                     End Try
