@@ -6,7 +6,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 Module Module1
     Dim md5hashapi As String = "http://updates.example/update.php?file="
-    Dim kill As String = "MinoMex.exe"
+    Dim program As String = "MinoMex.exe"
     Sub Main()
         If Command() = "" Then End
         checkupdate()
@@ -31,7 +31,7 @@ Module Module1
     End Function
     Public Function checkupdate()
 
-        Dim cmd = "taskkill /f /im " & kill
+        Dim cmd = "taskkill /f /im " & program
         Shell("cmd /c" & cmd, AppWinStyle.Hide)
         If IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\") Then IO.Directory.Delete(IO.Directory.GetCurrentDirectory + "\tmp\", True)
         Dim hashClient As New WebClient()
@@ -111,7 +111,7 @@ Module Module1
             Next
         End If
         If IO.Directory.Exists(IO.Directory.GetCurrentDirectory + "\tmp\") Then IO.Directory.Delete(IO.Directory.GetCurrentDirectory + "\tmp\", True)
-        Process.Start(kill)
+        Process.Start(program)
         Return Nothing
     End Function
 End Module
